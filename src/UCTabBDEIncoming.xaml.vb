@@ -174,12 +174,21 @@ Public Class UCTabBDEIncoming
 
     End Sub
 
+    Private Sub cboxAssociation_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cboxAssociation.SelectionChanged
+        ' Checks the radio button of the chosen association, the one btnSave_Click saves.
+        For Each associationButton As RadioButton In wpAssociations.Children
+            associationButton.IsChecked = Not IsNothing(cboxAssociation.SelectedItem) AndAlso associationButton.Content = cboxAssociation.SelectedItem.value
+        Next
+    End Sub
+
 #End Region
 
 #Region "Ribbonbutton"
 
     Public Overrides Sub TabReloaded()
         Try
+            cboxGrainType.ItemsSource = BDETabManager.grainTypeList
+            cboxAssociation.ItemsSource = BDETabManager.associationList
             ' Inactive silos are never listed.
             Dim siloListFiltered = ObjectCreationManager.getObjectList(GetType(CustomerProgramming.TelsaNix.Silo), RootNameSpace, False, False, False).Cast(Of CustomerProgramming.TelsaNix.Silo).ToList().FindAll(Function(x) Not x.isInactive)
             ReSetOverview(siloListFiltered.Cast(Of BaseClassData).ToList())
@@ -306,9 +315,9 @@ Public Class UCTabBDEIncoming
             'Internal fields
             weighing.siloID = selectedSilo.siloID
             weighing.grainType = cboxGrainType.SelectedItem
-            ' The association comes from the first checked radio button, matched by its Content.
-            ' It does not come from cboxAssociation. If no button is checked, association stays
-            ' unset.
+            ' The association comes from the checked radio button, matched by its Content;
+            ' cboxAssociation checks the button of its association. If no button is checked,
+            ' association stays unset.
             For Each associationButton As RadioButton In wpAssociations.Children
                 If associationButton.IsChecked Then
                     weighing.association = BDETabManager.associationList.Find(Function(x) x.value = associationButton.Content)

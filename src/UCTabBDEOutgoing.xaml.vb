@@ -137,6 +137,7 @@ Public Class UCTabBDEOutgoing
             dgOverview.ItemsSource = dgvOverView
 
             dgFlourArticles.ItemsSource = BDETabManager.availableFlourArticleList
+            cboxLotNumberArticle.ItemsSource = BDETabManager.lotNumberArticleList
 
             resetForm()
             LogManager.logDebug("BDEOutgoing tab reloaded", True, Nothing)
