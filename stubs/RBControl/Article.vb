@@ -38,7 +38,8 @@ Public Class Article
 
     Protected Overrides Function savedWith() As List(Of BaseClassData)
         Dim objects = MyBase.savedWith().ToList()
-        If stockRotation IsNot Nothing Then objects.Add(stockRotation)
+        Dim rotation = stockRotation
+        If rotation IsNot Nothing Then objects.Add(rotation)
         Return objects
     End Function
 End Class
