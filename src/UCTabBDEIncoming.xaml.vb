@@ -328,12 +328,13 @@ Public Class UCTabBDEIncoming
             weighing.weight = Decimal.Parse(txtWeight.Text)
             weighing.weighingNo = txtWeighingNo.Text
             weighing.comment = txtComment.Text
-            ' Optional quality values. Empty or non-numeric input leaves the field unset, and no
-            ' message is shown.
+            ' Optional quality values. Empty or non-numeric input, and a falling number that is
+            ' not a whole number, leave the field unset, and no message is shown.
+            Dim fallingNumber As Integer
             If Not String.IsNullOrEmpty(txtGlutenContent.Text) AndAlso IsNumeric(txtGlutenContent.Text) Then weighing.glutenContent = Decimal.Parse(txtGlutenContent.Text)
             If Not String.IsNullOrEmpty(txtProteinContent.Text) AndAlso IsNumeric(txtProteinContent.Text) Then weighing.proteinContent = Decimal.Parse(txtProteinContent.Text)
             If Not String.IsNullOrEmpty(txtMoistureContent.Text) AndAlso IsNumeric(txtMoistureContent.Text) Then weighing.moistureContent = Decimal.Parse(txtMoistureContent.Text)
-            If Not String.IsNullOrEmpty(txtFallingNumber.Text) AndAlso IsNumeric(txtFallingNumber.Text) Then weighing.fallingNumber = Integer.Parse(txtFallingNumber.Text)
+            If Not String.IsNullOrEmpty(txtFallingNumber.Text) AndAlso Integer.TryParse(txtFallingNumber.Text, fallingNumber) Then weighing.fallingNumber = fallingNumber
             For Each sealElement In wpSeals.Children
                 If TypeOf sealElement Is CheckBox AndAlso DirectCast(sealElement, CheckBox).IsChecked Then
                     ' A Nothing string compares equal to "" in VB, so the first tag gets no

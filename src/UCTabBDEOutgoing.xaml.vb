@@ -440,9 +440,9 @@ Public Class UCTabBDEOutgoing
 
     Private Sub txtArticleID_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtArticleID.TextChanged
         If Not String.IsNullOrEmpty(txtArticleID.Text) Then
-            ' Text outside the Integer range, e.g. "99999999999", makes CType throw, and the
-            ' exception leaves this handler.
-            Dim lotArticle As Article = ObjectCreationManager.getObjectByID(CType(txtArticleID.Text, Integer?), GetType(Article), TelsaNixConfig.RootNameSpace, ObjectCreationManager.LoadSource.Database, IsolationLevel.ReadCommitted)
+            ' Text that is no Integer, e.g. "abc" or "99999999999", finds no article.
+            Dim articleID As Integer
+            Dim lotArticle As Article = If(Integer.TryParse(txtArticleID.Text, articleID), ObjectCreationManager.getObjectByID(articleID, GetType(Article), TelsaNixConfig.RootNameSpace, ObjectCreationManager.LoadSource.Database, IsolationLevel.ReadCommitted), Nothing)
             If IsNothing(lotArticle) Then
                 LogManager.logError(Nothing, "Artikel mit ID " & txtArticleID.Text & " nicht gefunden.", True, False)
                 Return
