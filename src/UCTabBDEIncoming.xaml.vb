@@ -10,7 +10,6 @@ Imports System.Windows.Input
 Imports System.Windows.Threading
 Imports RBControl
 Imports RBControl.CustomerProgramming.TelsaNix
-Imports RBControl.udtFilterSearch
 
 
 Public Class UCTabBDEIncoming
