@@ -241,29 +241,13 @@ Public Class UCTabBDEOutgoing
 
     Private ReadOnly Property selectedFlourArticle As FlourArticle
         Get
-            Dim flArticle As FlourArticle
-            If Not IsNothing(dgFlourArticles.SelectedItem) Then
-                flArticle = dgFlourArticles.SelectedItem
-            Else
-                flArticle = Nothing
-            End If
-
-            Return flArticle
-
+            Return dgFlourArticles.SelectedItem
         End Get
     End Property
 
     Private ReadOnly Property selectedLotNumberArticle As Article
         Get
-            Dim lotNumberArticle As Article
-            If Not IsNothing(cboxLotNumberArticle.SelectedItem) Then
-                lotNumberArticle = cboxLotNumberArticle.SelectedItem
-            Else
-                lotNumberArticle = Nothing
-            End If
-
-            Return lotNumberArticle
-
+            Return cboxLotNumberArticle.SelectedItem
         End Get
     End Property
 
