@@ -255,7 +255,7 @@ Public Class UCTabBDEOutgoing
     Private Sub btnSave_Click()
         ' Declared outside the Try so the Finally block can reach the objects that were put into
         ' edit mode.
-        Dim saveObjectList As New List(Of baseclassdata)
+        Dim saveObjectList As New List(Of BaseClassData)
 
         Try
             If IsNothing(selectedFlourArticle) Then
@@ -295,7 +295,7 @@ Public Class UCTabBDEOutgoing
                 Return
             End If
 
-            Dim tmpFlourArticles As FlourArticle = selectedFlourArticle
+            Dim tmpFlourArticle As FlourArticle = selectedFlourArticle
             Dim tmpLotNumberArticle As Article = selectedLotNumberArticle
 
             ' Prüfsumme
@@ -304,19 +304,19 @@ Public Class UCTabBDEOutgoing
 
             ' Edit mode must start before the weight is changed, otherwise CancelEdit in the
             ' Finally block has nothing to revert to.
-            tmpFlourArticles.beginEdit(tmpFlourArticles)
+            tmpFlourArticle.BeginEdit(tmpFlourArticle)
 
             ' Gewicht des Mehlartikels reduzieren
-            tmpFlourArticles.weight -= flourWeight
+            tmpFlourArticle.weight -= flourWeight
 
-            tmpLotNumberArticle.beginEdit(selectedFlourArticle)
+            tmpLotNumberArticle.BeginEdit(selectedFlourArticle)
 
             ' Tracking-Nummer für den Chargenartikel erzeugen
-            tmpLotNumberArticle.newArticleTrackingNumber.beginNestedEdit(selectedFlourArticle, False, True, False)
+            tmpLotNumberArticle.newArticleTrackingNumber.BeginNestedEdit(selectedFlourArticle, False, True, False)
             tmpLotNumberArticle.newArticleTrackingNumber.amount = produceAmount
             ' Eight digits of day, month and year, an underscore, then the flour article's
             ' weighingNos string unchanged.
-            tmpLotNumberArticle.newArticleTrackingNumber.trackingNumber = Date.Now.ToString("ddMMyyyy") & "_" & tmpFlourArticles.weighingNos
+            tmpLotNumberArticle.newArticleTrackingNumber.trackingNumber = Date.Now.ToString("ddMMyyyy") & "_" & tmpFlourArticle.weighingNos
 
             If Not IsNothing(dpExpirationDate.SelectedDate) Then tmpLotNumberArticle.newArticleTrackingNumber.expirationDate = dpExpirationDate.SelectedDate
 
@@ -327,11 +327,11 @@ Public Class UCTabBDEOutgoing
             If Not IsNothing(tmpLotNumberArticle.stockRotation) Then tmpLotNumberArticle.stockRotation.rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.IncomingIntoProduction)
 
             ' Speichern
-            saveObjectList.Add(tmpFlourArticles)
+            saveObjectList.Add(tmpFlourArticle)
             saveObjectList.Add(tmpLotNumberArticle)
 
             ' Wiegungs-Artikel für alle Wiege-Nr. des Mehlartikels erzeugen
-            For Each tmpWeighingNo In tmpFlourArticles.weighingNoList
+            For Each tmpWeighingNo In tmpFlourArticle.weighingNoList
                 ' Single quotes in the weighing number are doubled so the value stays inside the
                 ' quoted filter literal.
                 Dim weighingList As List(Of Weighing) = ObjectCreationManager.getListByFilter("WeighingNo = '" & Replace(tmpWeighingNo, "'", "''") & "'", GetType(Weighing), RootNameSpace).Cast(Of Weighing)().ToList()
@@ -342,7 +342,7 @@ Public Class UCTabBDEOutgoing
                 If weighingList.Count = 1 Then
                     ' Kreuztabelle anlegen
                     Dim weighingArticleLotNumberCross As New WeighingArticleLotNumber()
-                    weighingArticleLotNumberCross.beginNestedEdit(tmpFlourArticles, False, True, False)
+                    weighingArticleLotNumberCross.BeginNestedEdit(tmpFlourArticle, False, True, False)
 
                     weighingArticleLotNumberCross.weighing = weighingList.First()
                     weighingArticleLotNumberCross.articleLotNumber = tmpLotNumberArticle.newArticleTrackingNumber
